@@ -70,6 +70,7 @@ Public Class FrmMainTests
 
     <Fact>
     Public Sub Choosing_a_port_shows_its_adapter_and_a_port_without_module_fails()
+        form.cbxSafeSerial.Checked = True
         choosePort("COM4")
         Assert.Contains("FTDI Ser#: FT000004", form.TextBox1.Text)
         Assert.Contains("FTDI Desc: FT232R USB UART", form.TextBox1.Text)
