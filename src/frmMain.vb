@@ -60,7 +60,7 @@ Public Class frmMain
         Dim files() As String = e.Data.GetData(DataFormats.FileDrop, False)
 
         ' 最初の１つだけを取り扱う
-        If (System.IO.File.Exists(files(0).ToString)) Then
+        If eState = E_APP_STATE.NULL And (System.IO.File.Exists(files(0).ToString)) Then
             If checkFirmHeader(files(0).ToString) Then
                 btnFileOpen.Text = files(0).ToString
 

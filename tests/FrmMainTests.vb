@@ -41,10 +41,10 @@ Public Class FrmMainTests
         waitFor(Function() form.cmbComPort.Enabled)
     End Sub
 
-    Private Sub dropFile(ByVal strPath As String)
+    Private Sub dropFile(ByVal strPath As String, Optional ByVal target As Control = Nothing)
         Dim data As New DataObject(DataFormats.FileDrop, New String() {strPath})
         GetType(Control).GetMethod("OnDragDrop", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(
-            form.btnFileOpen, New Object() {New DragEventArgs(data, 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)})
+            If(target, form.btnFileOpen), New Object() {New DragEventArgs(data, 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)})
     End Sub
 
     Private Function makeFirmware(ByVal btHeader() As Byte, ByVal iLength As Integer) As String
@@ -113,7 +113,10 @@ Public Class FrmMainTests
         Dim strFirm As String = makeFirmware({4, 3, 0, 8}, 20000)
         Dim strFlash As String = IO.Path.Combine(standIns.strDir, "flash.bin")
         dropFile(strFirm)
+        ' a file dropped on the status area while the run goes on is ignored
+        dropFile(makeFirmware({4, 3, 0, 9}, 100), form.txtTemp)
         waitFor(Function() form.lblStatus.Text = TXT_WRITTEN)
+        Assert.Equal(strFirm, form.btnFileOpen.Text)
         Assert.Equal(100, form.pgrbWrite.Value)
         Assert.Equal(IO.File.ReadAllBytes(strFirm).Skip(4), IO.File.ReadAllBytes(strFlash))
 
