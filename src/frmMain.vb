@@ -60,9 +60,9 @@ Public Class frmMain
         Dim files() As String = e.Data.GetData(DataFormats.FileDrop, False)
 
         ' 最初の１つだけを取り扱う
-        If eState = E_APP_STATE.NULL And (System.IO.File.Exists(files(0).ToString)) Then
-            If checkFirmHeader(files(0).ToString) Then
-                btnFileOpen.Text = files(0).ToString
+        If eState = E_APP_STATE.NULL And (System.IO.File.Exists(files(0))) Then
+            If checkFirmHeader(files(0)) Then
+                btnFileOpen.Text = files(0)
 
                 ' A write starts only when idle with a port chosen; otherwise the file is just
                 ' kept for later.
@@ -176,7 +176,7 @@ Public Class frmMain
         End If
 
         Dim serE As modComPort.clsComEntry
-        serE = lstComPorts.Item(CType(strSel, Object))
+        serE = lstComPorts.Item(strSel)
         If IsNothing(serE) Then
             Exit Sub
         End If
@@ -647,7 +647,7 @@ Public Class frmMain
         Dim serE As modComPort.clsComEntry
 
         For Each num As Integer In lstComPortsSortNum
-            serE = lstComPorts.Item(CType("COM" & num.ToString(), Object))
+            serE = lstComPorts.Item("COM" & num.ToString())
             If Not IsNothing(serE) Then
                 ' リストの更新
                 Dim strList As String
@@ -661,10 +661,10 @@ Public Class frmMain
                     strList = strList & " - " & serE.strFtdiDesc
                 End If
 
-                cmbComPort.Items.Add(CObj(strList))
+                cmbComPort.Items.Add(strList)
             End If
         Next
-        cmbComPort.Items.Add(CObj("COMポートの再スキャン"))
+        cmbComPort.Items.Add("COMポートの再スキャン")
 
         ' 既定の選択
         cmbComPort.SelectedIndex = 0
@@ -674,11 +674,11 @@ Public Class frmMain
 
     End Sub
 
-    Private Sub enableControl(ByVal bEnabled As Object)
+    Private Sub enableControl(ByVal bEnabled As Boolean)
         ' すべてのコントロールを有効化/無効化
         Dim ctrl As Control
         For Each ctrl In lstControls
-            ctrl.Enabled = CBool(bEnabled)
+            ctrl.Enabled = bEnabled
         Next
     End Sub
 
