@@ -311,7 +311,6 @@ Public Class frmMain
     ''' </summary>
     Private Sub appStateMachine(ByRef sInfo As sProtocolInfo)
         ' プロトコル定期処理
-        Dim emsg As Exception
         Try
             ' エラーは捕捉して、ステートは初期化する
             If sInfo.bErr AndAlso Not eState = E_APP_STATE.SET_BAUD Then
@@ -351,7 +350,6 @@ Public Class frmMain
                             serEnt.iBaud = 38400
                             serObject.doConnet(serEnt)
                         Catch e As Exception
-                            emsg = e
                         End Try
 
                         If serObject.isOpened Then
@@ -614,7 +612,6 @@ Public Class frmMain
 
             bFileFound = checkFirmHeader
 
-            checkFirmHeader = bFileFound
             flsIn.Close()
 
         Catch e As Exception
