@@ -64,9 +64,9 @@ Public Class frmMain
             If checkFirmHeader(files(0)) Then
                 btnFileOpen.Text = files(0)
 
-                ' A write starts only when idle with a port chosen; otherwise the file is just
-                ' kept for later.
-                If eState = E_APP_STATE.NULL And Not IsNothing(serEnt) Then
+                ' Only reached when idle; a write starts with a port chosen, otherwise the file
+                ' is just kept for later.
+                If Not IsNothing(serEnt) Then
                     ' プログラムを始める
                     iStateMachineNumber = 0
                     appStateSendMsg(modProtocolFlash.E_FLASH_PROTOCOL_MSG.START)
